@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="TestMapping.aspx.vb" Inherits="LabResult_TestMapping" %>
+<%@ Page Language="VB" AutoEventWireup="false" CodeBehind="TestMapping.aspx.vb" Inherits="LabResult_TestMapping" %>
 
 <!DOCTYPE html>
 
