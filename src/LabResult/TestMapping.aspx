@@ -8,6 +8,8 @@
     <link href="../css/EMRStyle.css" rel="stylesheet" type="text/css" />
     <link href="../css/EMRPatientRecord.css" rel="stylesheet" type="text/css" />
     <link href="../css/NSStyle.css" rel="stylesheet" type="text/css" />
+    <script src="../node_modules/jquery/dist/jquery.min.js" type="text/javascript"></script>
+    <script src="../js/TestMapping.js" type="text/javascript"></script>
 
     <style type="text/css">
     </style>
@@ -30,6 +32,18 @@
                                 <div id="divLabAnalyzer" class="InnerHeight  " style="padding: 3px; width: 100%; box-sizing: border-box;">
                                     <asp:Repeater ID="rptLabAnalyzer" runat="server">
                                         <HeaderTemplate>
+                                            <table id="tblLabAnalyzer" style="width: 100%">
+                                            <thead>
+                                            <tr>
+                                                <th>Procedure Name</th>
+                                                <th>Analyzer Procedure Code</th>
+                                                <th>Analyzer Sample Code</th>
+                                                <th>Send to Analyzer</th>
+                                                <th>Result Formula</th>
+                                                <th></th>
+                                            </tr>
+                                            </thead>
+                                            <tbody>
                                         </HeaderTemplate>
                                         <ItemTemplate>
                                             <tr>
@@ -68,6 +82,7 @@
                                                     <input type="text" class="detail Mandatory" autocomplete="off" maxlength="50" name="txtProcedureName" id="txtProcedureName" runat="server" style="width: 98%; box-sizing: border-box" />
                                                      <input type="hidden" value="" id="hidFooterProcedureCode" runat="server" />
                                                      <input type="hidden" value="" id="hidFooterPGCode" runat="server" />
+                                                     <div id="divProcedureList" class="SearchList"></div>
                                                 </td>
                                                 <td style="width: 15%">
                                                     <input type="text" class="detail Mandatory" autocomplete="off" maxlength="4" name="txtProcedureCode" id="txtProcedureCode" runat="server" style="width: 98%; box-sizing: border-box" />
