@@ -23,8 +23,9 @@ Public Class TestMappingTests
         form("ddlAnalyzer") = If(chosen.Success, chosen.Groups(1).Value, "0")
         For i As Integer = 0 To fields.Length - 1 Step 2
             Dim suffix As String = fields(i)
-            Dim name As String = Regex.Match(Html, "name=""([^""]*" & Regex.Escape(suffix.Split("."c)(0)) & ")""").Groups(1).Value
-            form(If(name = "", suffix, name & suffix.Substring(suffix.Split("."c)(0).Length))) = fields(i + 1)
+            Dim control As String = suffix.Split("."c)(0)
+            Dim name As String = Regex.Match(Html, "name=""([^""]*" & Regex.Escape(control) & ")""").Groups(1).Value
+            form(If(name = "", suffix, name & suffix.Substring(control.Length))) = fields(i + 1)
         Next
         Html = Client.PostAsync(PageUrl, New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
     End Sub

@@ -12,13 +12,14 @@ function SetDatatable(tableId) {
 // bound to the document, so it keeps working after an asynchronous postback renders the footer anew.
 $(document).on('input', '[id$=txtProcedureName]', function () {
     var list = $('#divProcedureList').empty().hide();
-    if ($(this).val() === '') return;
+    var word = $(this).val();
+    if (word === '') return;
     $.ajax({
         type: 'POST',
         url: 'TestMapping.aspx/LoadData',
         contentType: 'application/json; charset=utf-8',
         dataType: 'json',
-        data: JSON.stringify({ x: { Word: $(this).val() } }),
+        data: JSON.stringify({ x: { Word: word } }),
         success: function (result) {
             if (result.d !== '' && result.d !== '0') list.html(result.d).show();
         }
