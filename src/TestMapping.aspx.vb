@@ -32,9 +32,10 @@ Public Class LabResult_TestMapping
             Parameter = "0"
             LoadLabAnalyzers()
             LoadSavedProcedures(Parameter)
-        Else
-            ' The unsaved-changes flag is cleared on every postback. Add and Remove set it back to
-            ' "1", and a successful save leaves it "0".
+        ElseIf Request.Form("__EVENTTARGET") = ddlAnalyzer.UniqueID Then
+            ' The unsaved-changes flag is cleared when the analyzer changes, as its saved mappings
+            ' replace the rows. Add and Remove set it to "1", a successful save sets it to "0", and
+            ' any other postback keeps it.
             hdnChanged.Value = "0"
         End If
     End Sub

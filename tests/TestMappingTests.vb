@@ -90,6 +90,8 @@ Public Class TestMappingTests
         AddRow("PD005", "NAK")
         Assert.Contains("Procedure PD005", Rows())
         Assert.DoesNotContain("ShowError", Html)
+        Click("imgAdd")
+        Assert.Contains("id=""hdnChanged"" type=""hidden"" value=""1""", Html)
     End Sub
 
     <Fact>
