@@ -80,12 +80,12 @@ Public Class LabResult_TestMapping
         'Getting these columns
         'PDC_DESC  PD_CODE PG_CODE EPC_PDCODE EPC_SMCODE EPC_SEND EPC_FORMULA
         Dim hidPgcode As String
-        Dim ValEpcPdCode As String
+        Dim ValPdCode As String
         Dim ValEpcSendCode As String
         Dim ValEpcFormulaCode As String
-        Dim ValEpcSmCode As String
+        Dim ValEpcPdCode As String
         Dim Val_Disp As String
-        Dim ValEpcResult As String
+        Dim ValEpcSmCode As String
         Try
             ' These flags are set on every command and are not read here.
             ViewState("Added") = ""
@@ -128,12 +128,12 @@ Public Class LabResult_TestMapping
                 ' every existing row was read back.
                 If dt.Rows.Count = rptLabAnalyzer.Items.Count Then
                     Val_Disp = DirectCast(rptLabAnalyzer.Controls(rptLabAnalyzer.Controls.Count - 1).Controls(0).FindControl("txtProcedureName"), HtmlInputText).Value.Trim
-                    ValEpcPdCode = DirectCast(rptLabAnalyzer.Controls(rptLabAnalyzer.Controls.Count - 1).Controls(0).FindControl("hidFooterProcedureCode"), HtmlInputHidden).Value
+                    ValPdCode = DirectCast(rptLabAnalyzer.Controls(rptLabAnalyzer.Controls.Count - 1).Controls(0).FindControl("hidFooterProcedureCode"), HtmlInputHidden).Value
                     hidPgcode = DirectCast(rptLabAnalyzer.Controls(rptLabAnalyzer.Controls.Count - 1).Controls(0).FindControl("hidFooterPGCode"), HtmlInputHidden).Value
-                    ValEpcSmCode = DirectCast(rptLabAnalyzer.Controls(rptLabAnalyzer.Controls.Count - 1).Controls(0).FindControl("txtProcedureCode"), HtmlInputText).Value.Trim
-                    ValEpcResult = DirectCast(rptLabAnalyzer.Controls(rptLabAnalyzer.Controls.Count - 1).Controls(0).FindControl("txtEquipmentCode"), HtmlInputText).Value.Trim
+                    ValEpcPdCode = DirectCast(rptLabAnalyzer.Controls(rptLabAnalyzer.Controls.Count - 1).Controls(0).FindControl("txtProcedureCode"), HtmlInputText).Value.Trim
+                    ValEpcSmCode = DirectCast(rptLabAnalyzer.Controls(rptLabAnalyzer.Controls.Count - 1).Controls(0).FindControl("txtEquipmentCode"), HtmlInputText).Value.Trim
                     'check for duplicate entry
-                    If dt.Select("PD_CODE='" & ValEpcPdCode.Replace("'", "''") & "'").Count <> 0 Then
+                    If dt.Select("PD_CODE='" & ValPdCode.Replace("'", "''") & "'").Count <> 0 Then
                         RunScript("ShowError('Warning','Item already added'); $('#rptAllergy_txtProcedureCode').focus();")
                         RunScript("SetDatatable('tblLabAnalyzer');")
                         Exit Sub
@@ -151,7 +151,7 @@ Public Class LabResult_TestMapping
                     ' Values are positional and must follow the column order from FillDataTable.
                     ' The analyzer procedure code goes into EPC_PDCODE, and txtEquipmentCode goes
                     ' into EPC_SMCODE.
-                    dt.Rows.Add(Val_Disp, ValEpcPdCode, hidPgcode, ValEpcSmCode, ValEpcResult, ValEpcSendCode, ValEpcFormulaCode)
+                    dt.Rows.Add(Val_Disp, ValPdCode, hidPgcode, ValEpcPdCode, ValEpcSmCode, ValEpcSendCode, ValEpcFormulaCode)
                     rptLabAnalyzer.DataSource = dt
                     rptLabAnalyzer.DataBind()
                     DirectCast(rptLabAnalyzer.Controls(rptLabAnalyzer.Controls.Count - 1).Controls(0).FindControl("txtProcedureName"), HtmlInputText).Focus()
