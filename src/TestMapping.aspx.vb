@@ -51,11 +51,11 @@ Public Class LabResult_TestMapping
             Dim Parameter As String
             Dim eqtypecode As String
             Parameter = ddlAnalyzer.SelectedValue
-            Dim objID As New Cylaza.Sysatro.CAS.Domain.TestMappingBLL
+            Dim objTestMapping As New Cylaza.Sysatro.CAS.Domain.TestMappingBLL
             LoadSavedProcedures(Parameter)
             ' The type code is kept in a hidden field because Save copies it into every mapping.
             ' It stays current only while the analyzer is changed through this handler.
-            eqtypecode = objID.GetEquipmentTypeCodeforEquipmentSelected(Parameter)
+            eqtypecode = objTestMapping.GetEquipmentTypeCodeforEquipmentSelected(Parameter)
             hidEqTypeCode.Value = eqtypecode
 
             ' The client table plugin is reapplied after every rebind of the repeater, as the
@@ -291,7 +291,7 @@ Public Class LabResult_TestMapping
             ' The button is re-enabled on both the success and the failure path, so the page is
             ' never left with Save disabled.
             RunScript("$('#btSave').attr('disabled', 'disabled');")
-            Dim objInsertID As New Cylaza.Sysatro.CAS.Domain.TestMappingBLL
+            Dim objTestMapping As New Cylaza.Sysatro.CAS.Domain.TestMappingBLL
             Dim allEquipmentProcedureDto As New List(Of TestMappingDto)
             Dim EquipmentProcedureDto As TestMappingDto
             Dim EquipmentCode As String = ddlAnalyzer.SelectedValue
@@ -308,7 +308,7 @@ Public Class LabResult_TestMapping
                 allEquipmentProcedureDto.Add(EquipmentProcedureDto)
             Next
             ' The whole list for the selected analyzer is passed in one call.
-            objInsertID.InsertEquipmentProcedureData(EquipmentCode, allEquipmentProcedureDto)
+            objTestMapping.InsertEquipmentProcedureData(EquipmentCode, allEquipmentProcedureDto)
 
             RunScript("ShowError('Info','Data Saved');")
             RunScript("$('#btSave').removeAttr('disabled');")
