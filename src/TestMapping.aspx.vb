@@ -62,8 +62,7 @@ Public Class LabResult_TestMapping
             ' other handlers also do.
             RunScript("SetDatatable('tblLabAnalyzer');")
         Catch ex As Exception
-            Dim genFn As New GenFunction
-            genFn.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFn.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             _genFn.RunScript(Me, "ShowError('Error','Failed to Fill Data.');", True)
         End Try
     End Sub
@@ -164,7 +163,6 @@ Public Class LabResult_TestMapping
             End If
             RunScript("SetDatatable('tblLabAnalyzer');")
         Catch ex As Exception
-            Dim _genFn As New GenFunction
             _genFn.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             RunScript("ShowError('Error','Failed to Add/Remove Data.');")
         End Try
@@ -275,7 +273,6 @@ Public Class LabResult_TestMapping
             Next
             Return dt
         Catch ex As Exception
-            Dim _genFn As New GenFunction
             _genFn.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             RunScript("ShowError('Error','Failed to Add/Remove Procedure.');")
             Return Nothing
@@ -317,7 +314,6 @@ Public Class LabResult_TestMapping
             LoadSavedProcedures(EquipmentCode)
             Return True
         Catch ex As Exception
-            Dim _genFn As New GenFunction
             _genFn.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             RunScript("ShowError('Error','Failed to Save .');")
             RunScript("$('#btSave').removeAttr('disabled');")
