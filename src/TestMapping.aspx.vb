@@ -237,7 +237,6 @@ Public Class LabResult_TestMapping
     Private Function FillDataTable() As DataTable
         Dim dt As New DataTable
         Dim i As Integer
-        Dim j As Integer = 1
         ' Column order is the contract for the positional Rows.Add calls in
         ' rptLabAnalyzer_ItemCommand.
         dt.Columns.Add("PDC_DESC")
@@ -269,7 +268,6 @@ Public Class LabResult_TestMapping
                 ' collected and footer input is not. A missing control throws, and the catch
                 ' returns Nothing.
                 dt.Rows.Add(Val_Disp.Text, hidPDcode.Value, hidPgcode.Value, ValEpcPdCode.Text, ValEpcSmCode.Text, ValEpcSendCode.Text, ValEpcFormulaCode.Text)
-                j = 1
             Next
             Return dt
         Catch ex As Exception
@@ -329,9 +327,8 @@ Public Class LabResult_TestMapping
         Try
             Dim objTestMapping As New Cylaza.Sysatro.CAS.Domain.TestMappingBLL
             Dim dtTestMapping As New DataTable
-            Dim searchWord, addCriteria As String
+            Dim searchWord As String
             searchWord = x.Item("Word")
-            addCriteria = ""
             ' A missing "Word" key throws, and a missing HoCode session value becomes "" through
             ' CStr and Trim.
             dtTestMapping = objTestMapping.GetProceduresForMaping(x.Item("Word"), Trim(CStr(HttpContext.Current.Session("HoCode"))))
@@ -348,7 +345,7 @@ Public Class LabResult_TestMapping
             result = str.ToString
         Catch ex As Exception
             ' On any failure the caller receives the string "0" instead of markup.
-            result = CStr(0)
+            result = "0"
         End Try
 
         Return result
